@@ -326,21 +326,16 @@ Public Class CLI
         NewMsg = New frmMsg
 
         ''Round down CurrentAddress to 16-byte Boundary
-        CurrentAddress = StartAddress \ 16 * 16
+        CurrentAddress = (StartAddress \ 16) * 16
         EndAddr = EndAddress
 
         ' An end address of 0 becomes the last byte of the first row, so only one 16-byte row is
         ' shown.
         If EndAddr = 0 Then EndAddr = CurrentAddress + 15
 
-        ' An end on the last byte of a row (low nibble F) is pulled back to that row's start,
-        ' because the loop below includes its last row. Any other end is rounded up to the next
-        ' row start.
-        If (EndAddr + 1) Mod 16 = 0 Then
-            EndAddr = EndAddr \ 16 * 16
-        Else
-            EndAddr = (EndAddr \ 16 + 1) * 16
-        End If
+        ' The end is pulled back to the start of its row, because the loop below includes its
+        ' last row.
+        EndAddr = (EndAddr \ 16) * 16
 
         If EndAddr >= CurrentAddress Then
 
@@ -409,19 +404,15 @@ Public Class CLI
         NewMsg = New frmMsg
 
         'Round down CurrentAddress and EndAddr to 16-byte Boundary
-        CurrentAddress = StartAddress \ 16 * 16
+        CurrentAddress = (StartAddress \ 16) * 16
         EndAddr = EndAddress
 
-        ' This version uses a different convention. An end of 0 becomes one row past the start,
-        ' and the end is rounded up to a row start that the loop then stops short of. Example:
-        ' start 0x100, end 0x11F gives EndAddr 0x120 and rows 0x100 and 0x110.
-        If EndAddr = 0 Then EndAddr = CurrentAddress + 16
+        ' As in MemoryDisplay, an end of 0 shows only the first row, and the end is pulled back
+        ' to the start of its row, which the loop includes. Example: start 0x100, end 0x11F gives
+        ' EndAddr 0x110 and rows 0x100 and 0x110.
+        If EndAddr = 0 Then EndAddr = CurrentAddress
 
-        If EndAddr Mod 16 = 0 Then
-            EndAddr = EndAddr \ 16 * 16
-        Else
-            EndAddr = (EndAddr \ 16 + 1) * 16
-        End If
+        EndAddr = (EndAddr \ 16) * 16
 
         If EndAddr >= CurrentAddress Then
 
@@ -436,9 +427,7 @@ Public Class CLI
 
                 tempstr = "         +0   +2     +4   +6     +8   +A     +C   +E" & vbCrLf
 
-                ' The bound is exclusive here, unlike MemoryDisplay, so an end that is already a
-                ' row start adds no row of its own.
-                For I = 0 To ((EndAddr - CurrentAddress) \ 16) - 1
+                For I = 0 To (EndAddr - CurrentAddress) \ 16
                     Return8 = SerMonInt.ReadBlock(CurrentAddress + 16 * I, 15)
                     tempstr = tempstr & Hex(CurrentAddress + 16 * I).PadLeft(4, "0") & "  "
 
@@ -560,7 +549,7 @@ Public Class CLI
             For count = 0 To 63
                 ' The high byte goes first. For 0x1234, 4660 \ 256 = 18 gives 0x12 and 4660 - 18 *
                 ' 256 = 52 gives 0x34. Data above 0xFFFF overflows CByte here, before the Try.
-                DataBlock(count * 2) = CByte(Data \ 256) : DataBlock(count * 2 + 1) = CByte(Data - Data \ 256 * 256)
+                DataBlock(count * 2) = CByte(Data \ 256) : DataBlock(count * 2 + 1) = CByte(Data - (Data \ 256) * 256)
             Next
 
             Try
@@ -704,7 +693,7 @@ Public Class CLI
             RegistryDisplay &= "  " & Hex(Regs.IX).PadLeft(4, "0")
             RegistryDisplay &= "  " & Hex(Regs.IY).PadLeft(4, "0")
             ' D is split into A (high byte) and B (low byte), so 0x1234 shows as 12:34.
-            RegistryDisplay &= "     " & Hex(Regs.D \ 256).PadLeft(2, "0") & ":" & Hex(Regs.D - (Regs.D \ 256 * 256)).PadLeft(2, "0")
+            RegistryDisplay &= "     " & Hex(Regs.D \ 256).PadLeft(2, "0") & ":" & Hex(Regs.D - (Regs.D \ 256) * 256).PadLeft(2, "0")
             ' CCR bits print from bit 7 down to bit 0, lined up under the SXHI NZVC header.
             RegistryDisplay &= "        " & VelreLinMath.BitSet(Regs.CCR, 7) & VelreLinMath.BitSet(Regs.CCR, 6) & VelreLinMath.BitSet(Regs.CCR, 5) & VelreLinMath.BitSet(Regs.CCR, 4)
             RegistryDisplay &= " " & VelreLinMath.BitSet(Regs.CCR, 3) & VelreLinMath.BitSet(Regs.CCR, 2) & VelreLinMath.BitSet(Regs.CCR, 1) & VelreLinMath.BitSet(Regs.CCR, 0)
@@ -777,13 +766,14 @@ Public Class CLI
         fd.Title = "Fload"
         fd.ShowDialog()
         ' This is preset so that a cancelled dialog, which leaves FileName empty, returns this
-        ' text. The ShowDialog result itself is not checked.
+        ' text. The ShowDialog result itself is not checked. Own, the main window, is repainted
+        ' below: under Mono no form is active yet when the dialog has just closed.
         FLoad = "No Filename Given" & vbCrLf
 
         FileName = fd.FileName
 
         If Not (FileName = "") Then
-            Form.ActiveForm.Refresh()
+            Own.Refresh()
 
             F = New Fload(Own)
 
@@ -818,7 +808,7 @@ Public Class CLI
 
         If Not (FileName = "") Then
 
-            Form.ActiveForm.Refresh()
+            Own.Refresh()
 
             F = New Fload(Own)
 
@@ -851,7 +841,7 @@ Public Class CLI
         FileName = fd.FileName
 
         If Not (FileName = "") Then
-            Form.ActiveForm.Refresh()
+            Own.Refresh()
 
             F = New Fload(Own)
 
@@ -884,7 +874,7 @@ Public Class CLI
 
         If Not (FileName = "") Then
 
-            Form.ActiveForm.Refresh()
+            Own.Refresh()
             F = New Fload(Own)
 
             Try
