@@ -185,10 +185,9 @@ Public Class CLI
 
             Case "GO"
                 If Prsr.ParamCount = 1 Then
-                    ' The result of writing PC is dropped, so GO still runs from the current PC if
-                    ' that write fails.
-                    RegistryModify("PC", VelreLinMath.HexToInt(Prsr.Param(1)))
-                    strtemp = MonGo()
+                    ' GO runs only when writing PC succeeds; else that write's error is shown.
+                    strtemp = RegistryModify("PC", VelreLinMath.HexToInt(Prsr.Param(1)))
+                    If strtemp = "" Then strtemp = MonGo()
                 Else
                     strtemp = MonGo()
                 End If
