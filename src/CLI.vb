@@ -23,13 +23,13 @@ Public Class CLI
 
         Select Case Prsr.Command
 
-            ' PP is kept at memory address 48 (&H30), the same address RegistryDisplay reads and
+            ' PP is kept at memory address 48 (&H30), the same address RegisterDisplay reads and
             ' RM PP writes. Because this path goes through MemoryModify, a value over 255 comes
             ' back as CByte's overflow message rather than DATA OUT OF RANGE.
             Case "PP"
                 If Prsr.ParamCount = 1 Then
                     strtemp = MemoryModify(48, VelreLinMath.HexToInt(Prsr.Param(1)))
-                    strtemp += RegistryDisplay()
+                    strtemp += RegisterDisplay()
                 Else : strtemp = "Wrong Number of Parameters" & vbCrLf
                 End If
 
@@ -111,51 +111,51 @@ Public Class CLI
                 strtemp = Help()
 
             Case "RD"
-                strtemp = RegistryDisplay()
+                strtemp = RegisterDisplay()
 
             Case "RM"
                 If Prsr.ParamCount = 2 Then
-                    strtemp = RegistryModify(Prsr.Param(1), VelreLinMath.HexToInt(Prsr.Param(2)))
+                    strtemp = RegisterModify(Prsr.Param(1), VelreLinMath.HexToInt(Prsr.Param(2)))
                 Else : strtemp = "Wrong Number of Parameters" & vbCrLf
                 End If
 
             Case "PC"
                 If Prsr.ParamCount = 1 Then
                     ' Param(0) is passed as the register name, so it has to equal one of the Case
-                    ' labels in RegistryModify. The same holds for SP, D, X, Y and CCR below.
-                    strtemp = RegistryModify(Prsr.Param(0), VelreLinMath.HexToInt(Prsr.Param(1)))
-                    strtemp += RegistryDisplay()
+                    ' labels in RegisterModify. The same holds for SP, D, X, Y and CCR below.
+                    strtemp = RegisterModify(Prsr.Param(0), VelreLinMath.HexToInt(Prsr.Param(1)))
+                    strtemp += RegisterDisplay()
                 Else : strtemp = "Wrong Number of Parameters" & vbCrLf
                 End If
             Case "SP"
                 If Prsr.ParamCount = 1 Then
-                    strtemp = RegistryModify(Prsr.Param(0), VelreLinMath.HexToInt(Prsr.Param(1)))
-                    strtemp += RegistryDisplay()
+                    strtemp = RegisterModify(Prsr.Param(0), VelreLinMath.HexToInt(Prsr.Param(1)))
+                    strtemp += RegisterDisplay()
                 Else : strtemp = "Wrong Number of Parameters" & vbCrLf
                 End If
 
             Case "D"
                 If Prsr.ParamCount = 1 Then
-                    strtemp = RegistryModify(Prsr.Param(0), VelreLinMath.HexToInt(Prsr.Param(1)))
-                    strtemp += RegistryDisplay()
+                    strtemp = RegisterModify(Prsr.Param(0), VelreLinMath.HexToInt(Prsr.Param(1)))
+                    strtemp += RegisterDisplay()
                 Else : strtemp = "Wrong Number of Parameters" & vbCrLf
                 End If
             Case "X"
                 If Prsr.ParamCount = 1 Then
-                    strtemp = RegistryModify(Prsr.Param(0), VelreLinMath.HexToInt(Prsr.Param(1)))
-                    strtemp += RegistryDisplay()
+                    strtemp = RegisterModify(Prsr.Param(0), VelreLinMath.HexToInt(Prsr.Param(1)))
+                    strtemp += RegisterDisplay()
                 Else : strtemp = "Wrong Number of Parameters" & vbCrLf
                 End If
             Case "Y"
                 If Prsr.ParamCount = 1 Then
-                    strtemp = RegistryModify(Prsr.Param(0), VelreLinMath.HexToInt(Prsr.Param(1)))
-                    strtemp += RegistryDisplay()
+                    strtemp = RegisterModify(Prsr.Param(0), VelreLinMath.HexToInt(Prsr.Param(1)))
+                    strtemp += RegisterDisplay()
                 Else : strtemp = "Wrong Number of Parameters" & vbCrLf
                 End If
             Case "CCR"
                 If Prsr.ParamCount = 1 Then
-                    strtemp = RegistryModify(Prsr.Param(0), VelreLinMath.HexToInt(Prsr.Param(1)))
-                    strtemp += RegistryDisplay()
+                    strtemp = RegisterModify(Prsr.Param(0), VelreLinMath.HexToInt(Prsr.Param(1)))
+                    strtemp += RegisterDisplay()
                 Else : strtemp = "Wrong Number of Parameters" & vbCrLf
                 End If
 
@@ -186,7 +186,7 @@ Public Class CLI
             Case "GO"
                 If Prsr.ParamCount = 1 Then
                     ' GO runs only when writing PC succeeds; else that write's error is shown.
-                    strtemp = RegistryModify("PC", VelreLinMath.HexToInt(Prsr.Param(1)))
+                    strtemp = RegisterModify("PC", VelreLinMath.HexToInt(Prsr.Param(1)))
                     If strtemp = "" Then strtemp = MonGo()
                 Else
                     strtemp = MonGo()
@@ -678,7 +678,7 @@ Public Class CLI
             Msg.Dispose()
         End Try
     End Function
-    Private Function RegistryDisplay() As String
+    Private Function RegisterDisplay() As String
         Dim PP As Byte
         Dim Regs As SerMon.RegType
         Try
@@ -686,32 +686,32 @@ Public Class CLI
             PP = SerMonInt.ReadByte(48)
             Regs = SerMonInt.ReadRegs()
 
-            RegistryDisplay = "PP  PC    SP    X     Y    D = A:B   CCR = SXHI NZVC" & vbCrLf
-            RegistryDisplay &= Hex(PP).PadLeft(2, "0") & " " & Hex(Regs.PC).PadLeft(4, "0")
-            RegistryDisplay &= "  " & Hex(Regs.SP).PadLeft(4, "0")
-            RegistryDisplay &= "  " & Hex(Regs.IX).PadLeft(4, "0")
-            RegistryDisplay &= "  " & Hex(Regs.IY).PadLeft(4, "0")
+            RegisterDisplay = "PP  PC    SP    X     Y    D = A:B   CCR = SXHI NZVC" & vbCrLf
+            RegisterDisplay &= Hex(PP).PadLeft(2, "0") & " " & Hex(Regs.PC).PadLeft(4, "0")
+            RegisterDisplay &= "  " & Hex(Regs.SP).PadLeft(4, "0")
+            RegisterDisplay &= "  " & Hex(Regs.IX).PadLeft(4, "0")
+            RegisterDisplay &= "  " & Hex(Regs.IY).PadLeft(4, "0")
             ' D is split into A (high byte) and B (low byte), so 0x1234 shows as 12:34.
-            RegistryDisplay &= "     " & Hex(Regs.D \ 256).PadLeft(2, "0") & ":" & Hex(Regs.D - (Regs.D \ 256) * 256).PadLeft(2, "0")
+            RegisterDisplay &= "     " & Hex(Regs.D \ 256).PadLeft(2, "0") & ":" & Hex(Regs.D - (Regs.D \ 256) * 256).PadLeft(2, "0")
             ' CCR bits print from bit 7 down to bit 0, lined up under the SXHI NZVC header.
-            RegistryDisplay &= "        " & VelreLinMath.BitSet(Regs.CCR, 7) & VelreLinMath.BitSet(Regs.CCR, 6) & VelreLinMath.BitSet(Regs.CCR, 5) & VelreLinMath.BitSet(Regs.CCR, 4)
-            RegistryDisplay &= " " & VelreLinMath.BitSet(Regs.CCR, 3) & VelreLinMath.BitSet(Regs.CCR, 2) & VelreLinMath.BitSet(Regs.CCR, 1) & VelreLinMath.BitSet(Regs.CCR, 0)
-            RegistryDisplay &= vbCrLf
+            RegisterDisplay &= "        " & VelreLinMath.BitSet(Regs.CCR, 7) & VelreLinMath.BitSet(Regs.CCR, 6) & VelreLinMath.BitSet(Regs.CCR, 5) & VelreLinMath.BitSet(Regs.CCR, 4)
+            RegisterDisplay &= " " & VelreLinMath.BitSet(Regs.CCR, 3) & VelreLinMath.BitSet(Regs.CCR, 2) & VelreLinMath.BitSet(Regs.CCR, 1) & VelreLinMath.BitSet(Regs.CCR, 0)
+            RegisterDisplay &= vbCrLf
 
         Catch ex As Exception
-            RegistryDisplay = "Error: " & ex.Message & vbCrLf
+            RegisterDisplay = "Error: " & ex.Message & vbCrLf
         End Try
 
     End Function
-    Private Function RegistryModify(ByVal RegistryName As String, ByVal data As Integer) As String
+    Private Function RegisterModify(ByVal RegisterName As String, ByVal data As Integer) As String
 
         Try
 
             ' This is preset so that a name matching no Case below writes nothing and returns an
             ' empty string.
-            RegistryModify = ""
+            RegisterModify = ""
 
-            Select Case RegistryName
+            Select Case RegisterName
 
                 Case "PC"
                     SerMonInt.WritePC(data)
@@ -732,18 +732,18 @@ Public Class CLI
                     ' Only CCR and PP are range-checked here. A negative value fails in CByte and
                     ' is returned through the Catch as an error line.
                     If data > 255 Then
-                        RegistryModify = "DATA OUT OF RANGE" & vbCrLf : Exit Function
+                        RegisterModify = "DATA OUT OF RANGE" & vbCrLf : Exit Function
                     End If
                     SerMonInt.WriteCCR(CByte(data))
                 Case "PP"
                     If data > 255 Then
-                        RegistryModify = "DATA OUT OF RANGE" & vbCrLf
+                        RegisterModify = "DATA OUT OF RANGE" & vbCrLf
                     Else : SerMonInt.WriteByte(&H30, CByte(data))
                     End If
             End Select
 
         Catch ex As Exception
-            RegistryModify = "Error: " & ex.Message & vbCrLf
+            RegisterModify = "Error: " & ex.Message & vbCrLf
         End Try
 
     End Function

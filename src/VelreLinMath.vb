@@ -1,5 +1,5 @@
 ''' <summary>
-''' Number helpers for CLI: hex parameters and the CCR bits that RegistryDisplay prints.
+''' Number helpers for CLI: hex parameters and the CCR bits that RegisterDisplay prints.
 ''' </summary>
 Public Module VelreLinMath
     ' A missing parameter ("") counts as 0, which MemoryDisplay takes as "no end address".
