@@ -318,7 +318,7 @@ Public Class CLI
     End Function
     Private Function MemoryDisplay(ByVal StartAddress As Integer, ByVal EndAddress As Integer) As String
 
-        Dim Return8() As Byte = New Byte(16) {}
+        Dim Return8() As Byte
         Dim I As Integer, J As Integer, CurrentAddress As Integer, tempstr As String, EndAddr As Integer
         Dim NewMsg As frmMsg, NewMsgMade As Boolean
 
@@ -395,7 +395,7 @@ Public Class CLI
     End Function
     Private Function MemoryDisplayWord(ByVal StartAddress As Integer, ByVal EndAddress As Integer) As String
 
-        Dim Return8() As Byte = New Byte(16) {}
+        Dim Return8() As Byte
         Dim I As Integer, J As Integer, CurrentAddress As Integer, tempstr As String, EndAddr As Integer
         Dim NewMsg As frmMsg, NewMsgMade As Boolean
 
